@@ -65,11 +65,11 @@ Public Class cCrypto
     Private Shared Function CryptGetProvParam(ByVal phProv As IntPtr, ByVal dwParam As Integer, ByVal pbData() As Byte, ByRef pdwDataLen As Integer, ByVal dwFlags As Integer) As Boolean
     End Function
 
-    <DllImport("coredll.dll", EntryPoint:="CryptEnumProviders")> _
+    <DllImport("coredll.dll", EntryPoint:="CryptEnumProviders", CharSet:=CharSet.Unicode)> _
     Private Shared Function CryptEnumProviders(ByVal dwIndex As Integer, ByVal pdwReserved As Integer, ByVal dwFlags As Integer, ByRef pdwProvType As Integer, ByVal pszProvName As String, ByRef pcbProvName As Integer) As Boolean
     End Function
 
-    <DllImport("coredll.dll", EntryPoint:="CryptAcquireContext")> _
+    <DllImport("coredll.dll", EntryPoint:="CryptAcquireContext", CharSet:=CharSet.Unicode)> _
     Private Shared Function CryptAcquireContext(ByRef phProv As IntPtr, ByVal pszContainer As String, ByVal pszProvider As String, _
                     ByVal dwProvType As Integer, ByVal dwFlags As Integer) As Boolean
     End Function
@@ -420,7 +420,7 @@ Public Class cCrypto
                 aLenBits = BitConverter.ToInt32(buffer, 4)
                 aNameLen = BitConverter.ToInt32(buffer, 8)
 
-                aNameLen = aNameLen * 2 - 1
+                aNameLen = (aNameLen - 1) * 2
                 If aNameLen > 0 Then
                     aName = System.Text.Encoding.Unicode.GetString(buffer, 12, aNameLen)
                 End If

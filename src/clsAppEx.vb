@@ -127,7 +127,7 @@ Public Class clsAppEx
     Public ReadOnly Property StartupPath() As String
         Get
             ' This is the folder of the assembly that reads the property, taken from its CodeBase.
-            Return System.IO.Path.GetDirectoryName(System.Reflection.Assembly.GetCallingAssembly().GetName().CodeBase)
+            Return System.IO.Path.GetDirectoryName(New Uri(System.Reflection.Assembly.GetCallingAssembly().GetName().CodeBase).LocalPath)
         End Get
     End Property
     Private Sub MainFormExit(ByVal sender As Object, ByVal e As EventArgs)

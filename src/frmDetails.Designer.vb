@@ -104,6 +104,8 @@ Partial Class frmDetails
         Me.TB.Buttons.Add(Me.tbbPwdGen)
         Me.TB.Buttons.Add(Me.tbbIE)
         Me.TB.ImageList = Me.ImageList1
+        ' The device shows the toolbar in the bottom bar, in front of the grid.
+        Me.TB.Dock = DockStyle.Bottom
         '
         'tbbHidePwd
         '
@@ -129,10 +131,10 @@ Partial Class frmDetails
         '
         'frmDetails
         '
+        Me.Controls.Add(Me.TB)
         Me.Controls.Add(Me.pnlDescr)
         Me.Controls.Add(Me.lblDescr)
         Me.Controls.Add(Me.FG)
-        Me.Controls.Add(Me.TB)
         Me.Menu = Me.MainMenu1
         Me.MinimizeBox = False
         Me.Text = "Password Saver"

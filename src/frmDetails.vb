@@ -485,7 +485,7 @@ Public Class frmDetails
         If e.Col = 0 Then e.Cancel = True
     End Sub
 
-    Private Sub lblDescr_Paint(ByVal sender As Object, ByVal e As System.Windows.Forms.PaintEventArgs) Handles lblDescr.Paint
+    Private Sub lblDescr_Paint(ByVal sender As Object, ByVal e As System.Windows.Forms.PaintEventArgs)
         While e.Graphics.MeasureString(lblDescr.Text, lblDescr.Font).Width < lblDescr.Font.Size
             lblDescr.Text = Mid(lblDescr.Text, 1, lblDescr.Text.Length - 1)
         End While

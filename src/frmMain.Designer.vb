@@ -186,13 +186,15 @@ Partial Class frmMain
         'Tb
         '
         Me.Tb.Buttons.Add(tbLock)
+        ' The device shows the toolbar in the bottom bar, in front of the tree.
+        Me.Tb.Dock = DockStyle.Bottom
         '
         ' frmMain
         '
         Me.ClientSize = New System.Drawing.Size(240, 217)
+        Me.Controls.Add(Me.Tb)
         Me.Controls.Add(Me.PB)
         Me.Controls.Add(Me.FGTree)
-        Me.Controls.Add(Me.Tb)
         Me.Menu = Me.mnMainMenu
         Me.MinimizeBox = False
         Me.Text = "Password Saver"

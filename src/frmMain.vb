@@ -591,7 +591,7 @@ Implements IMessageFilter, IModelessDialogCallback
 
         ' bCheckDrag is True only between an accepted MouseDown and either crossing DRAGTOL or the
         ' next tap.
-        If (g_DragInfo.bCheckDrag And MouseButtons.Left) Then
+        If (g_DragInfo.bCheckDrag And e.Button = MouseButtons.Left) Then
 
             ' The threshold is the sum of horizontal and vertical travel. Moving 5 right and 4
             ' down (9) starts a drag; moving 4 and 4 (8) does not.

@@ -44,6 +44,8 @@ Partial Public Class frmOpenRecent
             Case frm Is fSelectCrypt
                 ShowMainForm(OpenedFile, False)
             Case Else
+                ' The closed file may have been saved or opened: it heads the list now.
+                GetRecentFiles()
                 Me.Show()
         End Select
     End Sub

@@ -40,6 +40,7 @@ Partial Public Class frmSelectCrypt
         With cmbProv
             .Parent = Me
             .Bounds = New Rectangle(8, 48, 224, 22)
+            .DropDownStyle = ComboBoxStyle.DropDownList
         End With
 
         'lblAlgs()
@@ -63,6 +64,7 @@ Partial Public Class frmSelectCrypt
         With cmbHash
             .Parent = Me
             .Bounds = New Rectangle(56, 96, 176, 22)
+            .DropDownStyle = ComboBoxStyle.DropDownList
         End With
 
         'lblData
@@ -78,6 +80,7 @@ Partial Public Class frmSelectCrypt
         With cmbData
             .Parent = Me
             .Bounds = New Rectangle(56, 120, 176, 22)
+            .DropDownStyle = ComboBoxStyle.DropDownList
         End With
 
         'chkShowNew
@@ -135,15 +138,15 @@ Partial Public Class frmSelectCrypt
             Dim algType As String
             Dim bits As Long
             For i = 1 To .mAlgs.Count
-                algType = .Item(i).aType
-                bits = .Item(i).Bits
+                algType = .Algs(i).aType
+                bits = .Algs(i).Bits
                 If bits > 0 Then
                     If algType = "Hash" Then
-                        cmbHash.Items.Add(.Item(i).aName & " (" & bits & " bits)")
-                        HashAlgs.Add(.Item(i).ID, CStr(cmbHash.Items.Count))
+                        cmbHash.Items.Add(.Algs(i).aName & " (" & bits & " bits)")
+                        HashAlgs.Add(.Algs(i).ID, CStr(cmbHash.Items.Count))
                     ElseIf algType = "Encrypt" Then
-                        cmbData.Items.Add(.Item(i).aName & " (" & bits & " bits)")
-                        DataAlgs.Add(.Item(i).ID, CStr(cmbData.Items.Count))
+                        cmbData.Items.Add(.Algs(i).aName & " (" & bits & " bits)")
+                        DataAlgs.Add(.Algs(i).ID, CStr(cmbData.Items.Count))
                     End If
                 End If
             Next 'i

@@ -185,7 +185,7 @@ Public Class frmSelectNew
         With fgList : .Redraw = False : .ShowCell(.Row, .Col) : .Redraw = True : End With
     End Sub
 
-    Public Function PreFilterMessage(ByRef m As Microsoft.WindowsCE.Forms.Message) As Boolean Implements IMessageFilter.PreFilterMessage
+    Public Function PreFilterMessage(ByRef m As Microsoft.WindowsCE.Forms.Message, Optional ByVal Y As Integer = 0, Optional ByVal X As Integer = 0) As Boolean Implements IMessageFilter.PreFilterMessage
         With txtNew
             ' &H201 is WM_LBUTTONDOWN. Tapping the focused box records any existing selection;
             ' SelLength 0 marks none.
