@@ -893,7 +893,7 @@ Implements IMessageFilter, IModelessDialogCallback
 
         Dim xElem As XmlElement
 
-        If IsItemKeyOk(FGTree.Rows(e.Row).UserData, , xElem) Then
+        If Not e.Cancel AndAlso IsItemKeyOk(FGTree.Rows(e.Row).UserData, , xElem) Then
             xElem.GetElementsByTagName("NAME")(0).InnerText = FGTree.Item(e.Row, 1)
         End If
 

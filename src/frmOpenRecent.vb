@@ -176,8 +176,8 @@ Partial Public Class frmOpenRecent
         'Adding code to show recent files
         GetRecentFiles()
         ' A file given at startup goes through the Browse path, which skips the dialog when
-        ' CommandLine is set.
-        If CommandLine <> "" Then cmdBrowse_Click(Me, New System.EventArgs)
+        ' CommandLine is set; it runs once this form is shown, so that the login can hide it.
+        If CommandLine <> "" Then BeginInvoke(New EventHandler(AddressOf cmdBrowse_Click), Me, New System.EventArgs)
         'End adding code
     End Sub
 

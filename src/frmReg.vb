@@ -26,11 +26,11 @@ Partial Public Class frmReg
             .Bounds = New Rectangle(0, 24, 240, 1)
         End With
 
-        'cmdOrder
+        'cmdOrder (22 px high, as Mono draws no text in a 20 px button)
         cmdOrder = New System.Windows.Forms.Button
         With cmdOrder
             .Parent = Me
-            .Bounds = New Rectangle(8, 32, 224, 20)
+            .Bounds = New Rectangle(8, 32, 224, 22)
             .Text = "Online Order"
         End With
 
@@ -38,7 +38,7 @@ Partial Public Class frmReg
         cmdRegister = New System.Windows.Forms.Button
         With cmdRegister
             .Parent = Me
-            .Bounds = New Rectangle(8, 58, 224, 20)
+            .Bounds = New Rectangle(8, 58, 224, 22)
             .Text = "Enter Registration Code ..."
         End With
 

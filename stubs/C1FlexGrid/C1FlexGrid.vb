@@ -456,9 +456,17 @@ Partial Public Class C1FlexGrid
 
 #Region "Rows and tree structure"
     Friend Sub InsertRows(ByVal index As Integer, ByVal rows As List(Of GRow))
+        Dim oldRange As CellRange = GetCellRange(Row, Col, Row, Col)
         RowList.InsertRange(index, rows)
         Reindex()
         LayoutChanged()
+        CursorMoved(oldRange)
+    End Sub
+
+    ''' <summary>The current row stays current when rows go round it; when that changes its index,
+    ''' AfterSelChange tells so.</summary>
+    Private Sub CursorMoved(ByVal oldRange As CellRange)
+        If Row <> oldRange.TopRow Then RaiseEvent AfterSelChange(Me, New RangeEventArgs(oldRange, GetCellRange(Row, Col, Row, Col)))
     End Sub
 
     ''' <summary>Removes rows. When the current row goes, the row that takes its place (or the last
@@ -488,11 +496,13 @@ Partial Public Class C1FlexGrid
 
     ''' <summary>Moves <paramref name="count"/> rows from <paramref name="start"/> so the first ends at <paramref name="dest"/>.</summary>
     Friend Sub MoveRows(ByVal start As Integer, ByVal count As Integer, ByVal dest As Integer)
+        Dim oldRange As CellRange = GetCellRange(Row, Col, Row, Col)
         Dim block As List(Of GRow) = RowList.GetRange(start, count)
         RowList.RemoveRange(start, count)
         RowList.InsertRange(dest, block)
         Reindex()
         LayoutChanged()
+        CursorMoved(oldRange)
     End Sub
 
     Private Sub Reindex()
