@@ -152,6 +152,10 @@ Partial Friend NotInheritable Class CoreDll
     Private Shared Function Queue() As Object
         If queueId Is Nothing Then
             queueId = Xplat.StartLoop.Invoke(Nothing, New Object() {Threading.Thread.CurrentThread})
+            ' As in Application.Run, the thread runs a loop of an application context: Mono fires
+            ' timers (the caret's too) only then, and waits for messages instead of spinning.
+            Dim Thread As Object = Xplat.CurrentThread.GetValue(Nothing, Nothing)
+            If Xplat.ThreadContext.GetValue(Thread, Nothing) Is Nothing Then Xplat.ThreadContext.SetValue(Thread, New ApplicationContext(), Nothing)
         End If
         Return queueId
     End Function
@@ -269,6 +273,9 @@ Partial Friend NotInheritable Class CoreDll
         Public Shared ReadOnly PostQuitMessage As MethodInfo = XplatUI.GetMethod("PostQuitMessage", Statics)
         Public Shared ReadOnly ClientToScreen As MethodInfo = XplatUI.GetMethod("ClientToScreen", Statics)
         Public Shared ReadOnly ActiveTracker As PropertyInfo = GetType(Control).GetProperty("ActiveTracker", Fields)
+        Private Shared ReadOnly MWFThread As Type = Swf.GetType("System.Windows.Forms.Application+MWFThread", True)
+        Public Shared ReadOnly CurrentThread As PropertyInfo = MWFThread.GetProperty("Current", Statics)
+        Public Shared ReadOnly ThreadContext As PropertyInfo = MWFThread.GetProperty("Context", Fields)
 
         Public Shared ReadOnly FHwnd As FieldInfo = MsgType.GetField("hwnd", Fields)
         Public Shared ReadOnly FMessage As FieldInfo = MsgType.GetField("message", Fields)
