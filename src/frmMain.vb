@@ -1274,20 +1274,19 @@ Implements IMessageFilter, IModelessDialogCallback
         End If
 
         If ToTxt Then
-            FormatAndWriteFile(SFD.FileName)
+            FormatAndWriteFile(SFD.FileName, xData)
         Else
             EncryptData(SFD.FileName, xData)
         End If
     End Sub
 
-    Private Sub FormatAndWriteFile(ByVal FileName As String)
+    Private Sub FormatAndWriteFile(ByVal FileName As String, ByVal xData As String)
         Dim xNode As XmlElement
 
-        ' Works on a copy of ROOT's content, so stripping elements leaves the live document
+        ' Works on a copy of the exported data, so stripping elements leaves the live document
         ' untouched.
         Dim xmlDoc2 As New XmlDocument
-        xmlDoc2.AppendChild(xmlDoc2.CreateElement("ROOT"))
-        xmlDoc2.GetElementsByTagName("ROOT")(0).InnerXml = xmlDoc.GetElementsByTagName("ROOT")(0).InnerXml
+        xmlDoc2.LoadXml(xData)
 
         Dim txt As String
         With xmlDoc2
