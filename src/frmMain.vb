@@ -1000,6 +1000,7 @@ Implements IMessageFilter, IModelessDialogCallback
         FGTree.Rows(1).Node.Select()
         FGTree.Rows(1).Node.EnsureVisible()
         modFuncs.TreeChanged = True
+        CheckGarbageImage()
 
     End Sub
 
@@ -1333,18 +1334,21 @@ Implements IMessageFilter, IModelessDialogCallback
             txt = Replace(txt, "</VALUE>", "")
             txt = Replace(txt, "<TYPE>", "")
             txt = Replace(txt, "</TYPE>", "")
+            txt = Replace(txt, "<GARBAGE></GARBAGE>", "")
             txt = Replace(txt, "</GARBAGE>", "")
             txt = Replace(txt, "<GARBAGE/>", "")
             txt = Replace(txt, "<GARBAGE />", "")
 
 
-            ' An empty bin is written as a self-closed tag, removed above, so only a non-empty bin
-            ' adds the "Recycle Bin:" heading.
+            ' An empty bin, self-closed or emptied, is removed above, so only a non-empty bin adds
+            ' the "Recycle Bin:" heading.
             txt = Replace(txt, "<GARBAGE>", vbCrLf & "---------------" & vbCrLf & "Recycle Bin:")
             txt = Replace(txt, "<FOLDER>", vbCrLf & "---------------" & vbCrLf)
             txt = Replace(txt, "<RECORD>", vbCrLf)
             txt = Replace(txt, "<FIELD>", vbCrLf)
             txt = Replace(txt, "<VALUE>", ": ")
+            ' Names and values are written as typed, not as the XML escapes them.
+            txt = System.Net.WebUtility.HtmlDecode(txt)
         End With
         WriteTextFile(FileName, txt, False)
     End Sub

@@ -19,7 +19,7 @@ Public Module modReg
     End Function
 
     Public Function IsRegistered() As Boolean
-        Return KeyOK(CStr(g_cSettings("RegCode", "").Value), CStr(g_cSettings("RegName", "").Value), CStr(g_cSettings("RegMail", "").Value))
+        Return KeyOK(CStr(g_cSettings("RegCode", Nothing).Value), CStr(g_cSettings("RegName", Nothing).Value), CStr(g_cSettings("RegMail", Nothing).Value))
     End Function
 
     ''' <summary>

@@ -159,6 +159,8 @@ Public Module Harness
     ''' (cancelled when no file was given).
     ''' </summary>
     Private Sub AnswerDialogs(ByVal sender As Object, ByVal e As EventArgs)
+        ' Mono shows a file dialog's form again the next time.
+        Answered.RemoveAll(Function(f) Not f.Visible)
         For Each f As Form In OpenForms()
             If Not f.Visible Or Answered.Contains(f) Then Continue For
             If f.GetType().Name = "MessageBoxForm" Then
@@ -275,6 +277,15 @@ Public Module Harness
             Post(c, WM_MOUSEMOVE, 1, New Point(Start.X + (Finish.X - Start.X) * i \ 4, Start.Y + (Finish.Y - Start.Y) * i \ 4))
         Next
         Post(c, WM_LBUTTONUP, 0, Finish)
+        Pump() : Pump()
+    End Sub
+
+    ''' <summary>A tap on the left of the form's menu bar, which Mono draws above its client area.</summary>
+    Public Sub TapMenuBar(ByVal f As Form)
+        Dim c As Rectangle = f.RectangleToScreen(f.ClientRectangle)
+        Dim p As New Point(c.Left + 10, c.Top - SystemInformation.MenuHeight \ 2)
+        Post(f, &HA1, 5, p) ' WM_NCLBUTTONDOWN on HTMENU, in screen coordinates
+        Post(f, &HA2, 5, p)
         Pump() : Pump()
     End Sub
 

@@ -174,6 +174,9 @@ Partial Friend NotInheritable Class CoreDll
         If pt.IsEmpty Then pt = ScreenPoint(w)
         w.pt_x = pt.X
         w.pt_y = pt.Y
+        ' The device's menu bar is a window of its own: a tap on it is a WM_LBUTTONDOWN, where Mono
+        ' has a WM_NCLBUTTONDOWN on the form's menu (HTMENU). Mono's message is still the one dispatched.
+        If w.message = &HA1 AndAlso w.wParam = New IntPtr(5) Then w.message = &H201
         If lpMsg <> IntPtr.Zero Then Marshal.StructureToPtr(w, lpMsg, False)
         Return New Taken(m, w)
     End Function
