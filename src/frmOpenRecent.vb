@@ -248,6 +248,7 @@ Partial Public Class frmOpenRecent
     Private Sub OpenProcess(ByVal FileName As String)
         If Not System.IO.File.Exists(FileName) Then
             MsgBox("No such file.", MsgBoxStyle.Exclamation)
+            CommandLine = ""
         Else
             ' The login form opens only when GetRestoreHint returns True; otherwise the startup
             ' file is dropped.

@@ -94,9 +94,11 @@ Public Module Harness
             AddHandler Dialogs.Tick, AddressOf AnswerDialogs
             Dim Driver As New Windows.Forms.Timer With {.Interval = 40}
             AddHandler Driver.Tick, Sub()
+                                        ' The script runs from the program's own loop, not from a handler or a dialog's loop.
+                                        If New StackTrace().GetFrames().Any(Function(f) f.GetMethod().Name = "DispatchMessage" Or f.GetMethod().Name = "RunLoop") Then Exit Sub
                                         Driver.Stop()
                                         Try
-                                            WaitActive(Of frmOpenRecent)()
+                                            WaitFor(Function() ActiveForm() IsNot Nothing, "a window of the program")
                                             Script()
                                         Catch ex As Exception
                                             Fail(ex)
@@ -121,18 +123,12 @@ Public Module Harness
         RemoveHandler Application.ThreadException, OnError
     End Sub
 
-    Public Sub Log(ByVal s As String)
-        IO.File.AppendAllText("/tmp/h.log", Now.ToString("HH:mm:ss.fff") & " " & s & vbLf)
-    End Sub
-
     Private Sub Fail(ByVal ex As Exception)
-        Log("FAIL " & ex.ToString())
         If Failure Is Nothing Then Failure = ex
     End Sub
 
     ''' <summary>Ends the program: its forms go, and closing the Open screen ends its loop.</summary>
     Public Sub CloseProgram()
-        Log("close program")
         For Each f As Form In OpenForms()
             If TypeOf f Is frmOpenRecent Then f.Close() Else If f.Modal Then f.DialogResult = DialogResult.Cancel Else f.Dispose()
         Next
@@ -190,11 +186,7 @@ Public Module Harness
     Public Sub WaitFor(ByVal Condition As Func(Of Boolean), ByVal What As String)
         Dim Until As Date = Now.AddSeconds(10)
         Do Until Condition()
-            If Now > Until Then
-                Diagnostics.Process.Start("import", "-window root /tmp/fail.png").WaitForExit()
-                Log("active: " & If(Form.ActiveForm Is Nothing, "none", Form.ActiveForm.GetType().Name) & " open: " & String.Join(",", OpenForms().Select(Function(f) f.GetType().Name & "/" & f.Visible)))
-                Throw New TimeoutException("Waited in vain for " & What)
-            End If
+            If Now > Until Then Throw New TimeoutException("Waited in vain for " & What & "; active: " & If(ActiveForm() Is Nothing, "none", ActiveForm().GetType().Name))
             Pump()
         Loop
     End Sub
@@ -210,14 +202,18 @@ Public Module Harness
     ''' FormActivated flag is set; gives the form.
     ''' </summary>
     Public Function WaitActive(Of T As Form)() As T
-        Log("wait active " & GetType(T).Name)
         Dim f As T = Nothing
         WaitFor(Function()
-                    ' Not Form.ActiveForm: Mono leaves out a form whose Close was cancelled.
-                    f = TryCast(Control.FromHandle(CType(GetActive.Invoke(Nothing, Nothing), IntPtr)), T)
+                    f = TryCast(ActiveForm(), T)
                     Return f IsNot Nothing AndAlso (GetType(T).GetField("FormActivated", Members) Is Nothing OrElse CBool(Ctl(f, "FormActivated")))
                 End Function, GetType(T).Name & " to be active")
         Return f
+    End Function
+
+    ''' <summary>The active window (not Form.ActiveForm: Mono leaves out a form whose Close was
+    ''' cancelled).</summary>
+    Public Function ActiveForm() As Form
+        Return TryCast(Control.FromHandle(CType(GetActive.Invoke(Nothing, Nothing), IntPtr)), Form)
     End Function
 
     Private ReadOnly GetActive As MethodInfo = GetType(Control).Assembly.GetType("System.Windows.Forms.XplatUI").GetMethod("GetActive", BindingFlags.Static Or BindingFlags.NonPublic)
