@@ -117,7 +117,8 @@ Partial Public Class frmLogin
         End With
     End Sub
 
-    Private Sub chbHide_CheckStateChanged(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles chbHide.CheckStateChanged
+    ' CheckedChanged, as Mono raises no CheckStateChanged when PreLoad sets Checked.
+    Private Sub chbHide_CheckStateChanged(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles chbHide.CheckedChanged
         ' Chr(0) turns masking off so the typed text shows.
         txtPassword.PasswordChar = IIf(chbHide.Checked, "*", Chr(0))
         txtPassword.Focus()

@@ -1269,8 +1269,8 @@ Implements IMessageFilter, IModelessDialogCallback
         Else
             RecID = FGTree.Rows(FGTree.Row).UserData
             If IsItemKeyOk(RecID, , xNode) Then
-                ' A single item is wrapped in ROOT so the export has one root element.
-                xData = "<ROOT>" & xNode.OuterXml & "</ROOT>"
+                ' A single item is wrapped in ROOT, with LASTID and an empty bin, as a file is.
+                xData = "<ROOT>" & xmlDoc.GetElementsByTagName("LASTID")(0).OuterXml & xNode.OuterXml & "<GARBAGE /></ROOT>"
             End If
         End If
 
