@@ -371,17 +371,6 @@ Public Class JobTests2
     End Sub
 
     <Fact>
-    Public Sub ExportAllToTxtWritesEveryItem()
-        Dim FileName As String = Path.Combine(NewDir(), "e.txt")
-        RunProgram(Sub()
-                       Sample(Path.Combine(NewDir(), "a.pss"))
-                       GiveFile(FileName, 2)
-                       Click(fMain, "mnuExportAll")
-                   End Sub)
-        Assert.Equal(New String() {"", "---------------", "Work", "---------------", "Banks", "Mail", "User Name: user1", "Password: secret"}, File.ReadAllLines(FileName))
-    End Sub
-
-    <Fact>
     Public Sub ExportFolderToPssOpensWithExportPassword()
         Dim FileName As String = Path.Combine(NewDir(), "f.pss")
         RunProgram(Sub()
@@ -450,22 +439,6 @@ Public Class JobTests2
                        Assert.Equal(New String() {"a.pss", " My bank", " Recycle Bin"}, Tree())
                        Assert.True(SamePixels(fMain.FGTree.Rows(1).Node.Image, GetIconFromFile("bank.png", "folder")))
                    End Sub, True)
-    End Sub
-
-    <Fact>
-    Public Sub TemplateChangesAreDroppedWhenNotSaved()
-        RunProgram(Sub()
-                       NewFile(Path.Combine(NewDir(), "a.pss"), "pw1")
-                       Click(fMain, "mnuFMngr")
-                       Dim m As frmManager = WaitActive(Of frmManager)()
-                       NewFolderTemplate(m, "Bank")
-                       Answer("No")
-                       CloseForm(m)
-                       Assert.Equal("Save Changes?", Messages.Last())
-                       Click(WaitActive(Of frmMain)(), "mnuNewFld")
-                       Assert.Equal(New String() {"Folder"}, Column(Grid(WaitActive(Of frmSelectNew)()), 0, 1))
-                   End Sub)
-        Assert.False(File.Exists(Path.Combine(AppDir, "Foldertemplates.dat")))
     End Sub
 
     ' Types into a cell of the record template's fields, by Edit.

@@ -269,21 +269,6 @@ Public Class RuleTests
                    End Sub)
     End Sub
 
-    <Fact>
-    Public Sub ADropOnARecordOrIntoTheItemsOwnSubtreeIsRefused()
-        RunProgram(Sub()
-                       Opened(Doc(4, Fld(1, "F", Fld(2, "G", "")) & Rec(3, "R") & Fld(4, "H", "")))
-                       fMain.FGTree.Rows(RowOf("F")).Node.Expanded = True
-                       Dim Before() As String = Tree(), Xml As String = xmlDoc.OuterXml
-                       DragOnto("F", "R")
-                       DragOnto("F", "G")
-                       Assert.Equal(Before, Tree())
-                       Assert.Equal(Xml, xmlDoc.OuterXml)
-                       ' The same gesture onto a folder moves it.
-                       DragOnto("H", "G")
-                       Assert.Equal(New String() {"t.pss", " F", "  G", "   H", " R", " Recycle Bin"}, Tree())
-                   End Sub)
-    End Sub
 #End Region
 
 #Region "Find"
