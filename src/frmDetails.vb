@@ -485,6 +485,8 @@ Public Class frmDetails
         If e.Col = 0 Then e.Cancel = True
     End Sub
 
+    ' Not joined to the label's Paint: the device's Label raises none, and under Mono this would
+    ' cut the label's text on every paint until it throws.
     Private Sub lblDescr_Paint(ByVal sender As Object, ByVal e As System.Windows.Forms.PaintEventArgs)
         While e.Graphics.MeasureString(lblDescr.Text, lblDescr.Font).Width < lblDescr.Font.Size
             lblDescr.Text = Mid(lblDescr.Text, 1, lblDescr.Text.Length - 1)

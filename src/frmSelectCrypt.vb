@@ -40,6 +40,7 @@ Partial Public Class frmSelectCrypt
         With cmbProv
             .Parent = Me
             .Bounds = New Rectangle(8, 48, 224, 22)
+            ' A list, as the device's combo boxes are: a setting that is no item leaves it empty.
             .DropDownStyle = ComboBoxStyle.DropDownList
         End With
 
