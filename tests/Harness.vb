@@ -38,7 +38,7 @@ Public Module Harness
 
     ''' <summary>
     ''' Runs the program with a fresh install (no settings or templates) unless KeepFiles, then the
-    ''' script inside its loop once the Open screen is active; fails with what failed in there.
+    ''' script inside its loop once a window of the program is active; fails with what failed in there.
     ''' </summary>
     Public Sub RunProgram(ByVal Script As Action, Optional ByVal KeepFiles As Boolean = False, Optional ByVal Args() As String = Nothing)
         If Not KeepFiles Then
