@@ -1579,6 +1579,8 @@ Implements IMessageFilter, IModelessDialogCallback
                         ExportProcess(False, ExpAll)
                     End If
                 End If
+                ' An export whose password dialog did not succeed is dropped.
+                DataExported = False
             Case frm Is fSelectCrypt
 
                 SaveTree()

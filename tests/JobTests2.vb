@@ -292,6 +292,28 @@ Public Class JobTests2
         Assert.Equal(New String() {"a.pss", " Banks", " Recycle Bin"}, TreeOf(FileName, "pw1"))
     End Sub
 
+    ' An export whose password dialog did not succeed is dropped: the next Change Password is the file's.
+    <Fact>
+    Public Sub DeclinedExportPasswordLeavesChangePasswordToTheFile()
+        Dim Dir As String = NewDir()
+        RunProgram(Sub()
+                       NewFile(Path.Combine(Dir, "a.pss"), "pw1")
+                       AddItem("mnuNewFld", "Banks")
+                       GiveFile(Path.Combine(Dir, "x.pss"))
+                       Click(fMain, "mnuExportAll")
+                       Dim f As frmNewPwd = WaitActive(Of frmNewPwd)()
+                       TypeInto(f, "txtPassword1", "e1")
+                       TypeInto(f, "txtPassword2", "e2")
+                       Answer("No")
+                       CloseForm(f)
+                       WaitActive(Of frmMain)()
+                       ChangePassword("pw1", "zz", "zz")
+                       SaveAndClose()
+                   End Sub)
+        Assert.False(File.Exists(Path.Combine(Dir, "x.pss")))
+        Assert.Equal(New String() {"a.pss", " Banks", " Recycle Bin"}, TreeOf(Path.Combine(Dir, "a.pss"), "zz"))
+    End Sub
+
     ' Job 15
     <Fact>
     Public Sub PasswordGeneratorMakesCopiesAndKeepsChoices()
