@@ -460,8 +460,8 @@ Public Class frmDetails
             .Bounds = New Rectangle((FG.Width - 160) / 2, 20, 160, 120)
             .Text = FG.Item(e.Row, e.Col)
             .Parent = FG
-            .Focus()
             .Show()
+            .Focus()
         End With
 
     End Sub

@@ -13,6 +13,7 @@ Imports System.Threading
 Public Module Harness
     Private Const Members As BindingFlags = BindingFlags.Instance Or BindingFlags.Public Or BindingFlags.NonPublic Or BindingFlags.DeclaredOnly
     Private Const WM_MOUSEMOVE As Integer = &H200, WM_LBUTTONDOWN As Integer = &H201, WM_LBUTTONUP As Integer = &H202
+    Private Const WM_RBUTTONDOWN As Integer = &H204, WM_RBUTTONUP As Integer = &H205
 
     ''' <summary>The text of each message box the program showed, in order.</summary>
     Public Messages As New List(Of String)
@@ -62,6 +63,7 @@ Public Module Harness
             Environment.SetEnvironmentVariable("PATH", Stub & Path.PathSeparator & Environment.GetEnvironmentVariable("PATH"))
         End If
         Messages.Clear() : Answers.Clear() : FileAnswers.Clear() : Answered.Clear()
+        MenuAnswer = Nothing
         Failure = Nothing
         ' One thread runs every start of the program, as Mono's windows belong to the first one.
         If UiThread Is Nothing Then
@@ -155,6 +157,7 @@ Public Module Harness
     ''' (cancelled when no file was given).
     ''' </summary>
     Private Sub AnswerDialogs(ByVal sender As Object, ByVal e As EventArgs)
+        If MenuAnswer IsNot Nothing Then ChooseInMenu()
         ' Mono shows a file dialog's form again the next time.
         Answered.RemoveAll(Function(f) Not f.Visible)
         For Each f As Form In OpenForms()
@@ -264,6 +267,40 @@ Public Module Harness
         Post(c, WM_LBUTTONDOWN, 1, p)
         Post(c, WM_LBUTTONUP, 0, p)
         Pump() : Pump()
+    End Sub
+
+    Private MenuAnswer As String
+    Private MenuSource As Control
+
+    ''' <summary>A right click (the stand-in's tap-and-hold) on the control at a point of its
+    ''' client area, through the program's loop; the item of that text is chosen in the context
+    ''' menu that opens.</summary>
+    Public Sub RightClick(ByVal c As Control, ByVal p As Point, ByVal Item As String)
+        MenuAnswer = Item
+        MenuSource = c
+        Post(c, WM_RBUTTONDOWN, 2, p)
+        Post(c, WM_RBUTTONUP, 0, p)
+        WaitFor(Function() MenuAnswer Is Nothing, "the context menu")
+        Pump()
+    End Sub
+
+    ''' <summary>Once the control's context menu is open, moves the pointer onto the asked item
+    ''' and, at the next call, taps it (the menu takes where the pointer is, and its taps go to the
+    ''' form that shows it).</summary>
+    Private Sub ChooseInMenu()
+        Dim Wnd As Control = DirectCast(Ctl(MenuSource.ContextMenu, "Wnd"), Control)
+        If Wnd Is Nothing OrElse Not Wnd.Visible Then Exit Sub
+        Dim Item As MenuItem = MenuSource.ContextMenu.MenuItems.Cast(Of MenuItem)().First(Function(i) i.Text = MenuAnswer)
+        Dim r As Rectangle = DirectCast(Ctl(Item, "bounds"), Rectangle)
+        Dim At As Point = Wnd.PointToScreen(New Point(r.X + r.Width \ 2, r.Y + r.Height \ 2))
+        If Control.MousePosition <> At Then
+            Cursor.Position = At
+            Exit Sub
+        End If
+        MenuAnswer = Nothing
+        Dim f As Form = MenuSource.FindForm()
+        Post(f, WM_LBUTTONDOWN, 1, f.PointToClient(At))
+        Post(f, WM_LBUTTONUP, 0, f.PointToClient(At))
     End Sub
 
     ''' <summary>A drag with the left button from one point of the control to another.</summary>

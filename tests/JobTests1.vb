@@ -191,7 +191,8 @@ Public Class JobTests1
     End Sub
 
     ' 7. A URL field goes to the browser, a multi-line one is typed in the pop-up box of its cell
-    ' button (which shows it again), the generator pastes a new password; all are kept.
+    ' button (which shows it again with the focus, and hides on another cell's tap), the generator
+    ' pastes a new password; all are kept.
     <Fact>
     Public Sub DetailsUrlMultilineAndGeneratedPassword()
         RunProgram(Sub()
@@ -211,14 +212,20 @@ Public Class JobTests1
                        Assert.Equal(8, Pwd.Length)
                        Click(g, "cmdPaste")
                        CloseForm(WaitActive(Of frmDetails)())
-                       Click(WaitActive(Of frmMain)(), "mnuDetails")
+                       Tap(WaitActive(Of frmMain)().FGTree, CellPoint(fMain.FGTree, RowOf("Shop"), 1))
                        d = WaitActive(Of frmDetails)()
                        ToolTap(d.TB, 0)
                        Assert.Equal(New String() {"Address=shop.example.com", "Note=line1" & vbCrLf & "line2", "Key=" & Pwd}, Fields(d))
                        CellButton(d.FG, 2)
                        Dim Box As TextBox = DirectCast(Ctl(d, "PopupTB"), TextBox)
-                       Assert.True(Box.Visible)
+                       Assert.True(Box.Visible And Box.Focused)
                        Assert.Equal("line1" & vbCrLf & "line2", Box.Text)
+                       Tap(d.FG, CellPoint(d.FG, 1, 2))
+                       Assert.False(Box.Visible)
+                       ' A right click (the tap-and-hold) on the record selected opens only its menu.
+                       CloseForm(d)
+                       RightClick(fMain.FGTree, CellPoint(fMain.FGTree, RowOf("Shop"), 1), "Details")
+                       Assert.Equal(3, Fields(WaitActive(Of frmDetails)()).Length)
                    End Sub)
     End Sub
 

@@ -329,6 +329,27 @@ Partial Public Class C1FlexGrid
         Return -1
     End Function
 
+    Private mMenuShown As Boolean
+
+    ''' <summary>As on the device, where a tap-and-hold opens the context menu before the tap's
+    ''' Click: the right button's release shows the menu first, then raises Click and MouseUp, and
+    ''' the menu Mono would show after that Click is kept back.</summary>
+    Protected Overrides Sub WndProc(ByRef m As Message)
+        Const WM_CONTEXTMENU As Integer = &H7B, WM_RBUTTONUP As Integer = &H205
+        If m.Msg = WM_CONTEXTMENU AndAlso mMenuShown Then Return
+        If m.Msg <> WM_RBUTTONUP OrElse ContextMenu Is Nothing Then
+            MyBase.WndProc(m)
+            Return
+        End If
+        ContextMenu.Show(Me, New Point(m.LParam.ToInt32() And &HFFFF, m.LParam.ToInt32() >> 16))
+        mMenuShown = True
+        Try
+            MyBase.WndProc(m)
+        Finally
+            mMenuShown = False
+        End Try
+    End Sub
+
     ''' <summary>Left or right button on a cell: a column border in a fixed row starts a resize,
     ''' the +/- glyph toggles the node, the current cell's button is pressed, else the cell becomes
     ''' current. MouseDown is raised after that.</summary>
