@@ -1,6 +1,7 @@
 ''' <summary>
-''' The Cut, Copy and Paste menu of the text boxes. A tap clears a selection before the menu opens,
-''' so the menu works on the selection that PreFilterMessage saved in SelStart and SelLength.
+''' The Cut, Copy and Paste menu of the text boxes. It works on the box it was opened on: Popup
+''' takes that box's selection (a right click leaves it standing); without a Popup, the selection
+''' that PreFilterMessage saved in SelStart and SelLength at the last tap stands.
 ''' </summary>
 Public Class cTextPopup
     Inherits ContextMenu
@@ -21,18 +22,15 @@ Public Class cTextPopup
 
     Private Sub cTextPopup_Popup(ByVal sender As Object, ByVal e As EventArgs) Handles Me.Popup
         If TypeOf SourceControl Is TextBox Then Textbox = SourceControl
-        ' A selection still standing (a right click leaves it) is the one to work on.
-        If Textbox.SelectionLength > 0 Then
-            SelStart = Textbox.SelectionStart
-            SelLength = Textbox.SelectionLength
-        End If
+        SelStart = Textbox.SelectionStart
+        SelLength = Textbox.SelectionLength
     End Sub
 
     Private Sub mnuCopy_Click(ByVal sender As Object, ByVal e As EventArgs) Handles mnuCopy.Click, mnuCut.Click
         If SelLength = 0 Then Exit Sub
-        ClipBrd.SetClipboardText(Textbox.Text.Substring(SelStart, SelLength))
+        ClipBrd.SetClipboardText(Mid(Textbox.Text, SelStart + 1, SelLength))
         If sender Is mnuCut Then
-            Textbox.Text = Textbox.Text.Remove(SelStart, SelLength)
+            Textbox.Text = Left(Textbox.Text, SelStart) & Mid(Textbox.Text, SelStart + SelLength + 1)
             Textbox.SelectionStart = SelStart
             SelLength = 0
         End If
@@ -40,8 +38,9 @@ Public Class cTextPopup
 
     Private Sub mnuPaste_Click(ByVal sender As Object, ByVal e As EventArgs) Handles mnuPaste.Click
         Dim Clip As String = ClipBrd.GetClipboardText()
+        If Clip = "" Then Exit Sub
         If SelLength = 0 Then SelStart = Textbox.SelectionStart
-        Textbox.Text = Textbox.Text.Remove(SelStart, SelLength).Insert(SelStart, Clip)
+        Textbox.Text = Left(Textbox.Text, SelStart) & Clip & Mid(Textbox.Text, SelStart + SelLength + 1)
         Textbox.SelectionStart = SelStart + Clip.Length
         SelLength = 0
     End Sub

@@ -275,4 +275,32 @@ Public Class JobTests3
                        Assert.Equal("John ", Windows.Forms.Clipboard.GetText())
                    End Sub)
     End Sub
+
+    ' 28. The menu of a right click (the tap-and-hold) works on its own box: an empty clipboard
+    ' pastes nothing; neither a selection of the box tapped before nor an old one of its own is used.
+    <Fact>
+    Public Sub TextPopupWorksOnTheBoxItOpensOn()
+        RunProgram(Sub()
+                       GiveFile(Path.Combine(NewDir(), "a.pss"))
+                       Click(WaitActive(Of frmOpenRecent)(), "cmdNew")
+                       Dim f As frmNewPwd = WaitActive(Of frmNewPwd)()
+                       Dim Hint As TextBox = DirectCast(Ctl(f, "txtUserHint"), TextBox)
+                       Dim Confirm As TextBox = DirectCast(Ctl(f, "txtPassword2"), TextBox)
+                       Windows.Forms.Clipboard.Clear()
+                       TypeInto(f, "txtUserHint", "alpha beta")
+                       RightClick(Hint, New Point(3, 5), "Paste")
+                       Assert.Equal("alpha beta", Hint.Text)
+                       Hint.Select(6, 4)
+                       RightClick(Hint, New Point(3, 5), "Copy")
+                       Tap(Confirm, New Point(3, 5))
+                       RightClick(Confirm, New Point(3, 5), "Paste")
+                       Assert.Equal("beta", Confirm.Text)
+                       Hint.Focus()
+                       Hint.Select(10, 0)
+                       RightClick(Hint, New Point(3, 5), "Cut")
+                       Assert.Equal("alpha beta", Hint.Text)
+                       RightClick(Hint, New Point(3, 5), "Paste")
+                       Assert.Equal("alpha betabeta", Hint.Text)
+                   End Sub)
+    End Sub
 End Class
