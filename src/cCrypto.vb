@@ -200,22 +200,19 @@ Public Class cCrypto
             If SessionKeyFromPassword(Password, hProv, HashA, DataA) Then
                 Dim Hdata As String = provname & "%#%" & provtype & "%#%" & HashA & "%#%" & DataA & "%#%" & Hint
                 Dim HeaderData() As Byte
-                Dim Leng As IntPtr
 
                 HeaderData = System.Text.Encoding.Unicode.GetBytes(Hdata)
                 XORHeader(HeaderData)
                 lEnc = HeaderData.Length
                 ReDim Preserve HeaderData(lEnc + 3)
                 Array.Copy(HeaderData, 0, HeaderData, 4, lEnc)
-                Leng = SetPointerTo(lEnc)
-                System.Runtime.InteropServices.Marshal.Copy(Leng, HeaderData, 0, 4)
+                Array.Copy(BitConverter.GetBytes(lEnc), 0, HeaderData, 0, 4)
 
                 tEnc = CType(Text.Clone(), Byte())
                 lEnc = tEnc.Length
                 ReDim Preserve tEnc(lEnc + 3)
                 Array.Copy(tEnc, 0, tEnc, 4, lEnc)
-                Leng = SetPointerTo(lEnc)
-                System.Runtime.InteropServices.Marshal.Copy(Leng, tEnc, 0, 4)
+                Array.Copy(BitConverter.GetBytes(lEnc), 0, tEnc, 0, 4)
                 lEnc = lEnc + 4
 
                 'Encrypt data
@@ -234,6 +231,7 @@ Public Class cCrypto
 
                 If Not hSessionKey.Equals(IntPtr.Zero) Then
                     CryptDestroyKey(hSessionKey)
+                    hSessionKey = IntPtr.Zero
                 End If
             End If
             CryptReleaseContext(hProv, 0)
@@ -320,6 +318,7 @@ Public Class cCrypto
 
                 If Not hSessionKey.Equals(IntPtr.Zero) Then
                     CryptDestroyKey(hSessionKey)
+                    hSessionKey = IntPtr.Zero
                 End If
             End If
             CryptReleaseContext(hProv, 0)

@@ -84,19 +84,19 @@ Public Shared Function ExtTextOut(ByVal hdc As IntPtr, _
 
     ' Return current cursor position
     <System.Runtime.InteropServices.DllImport("coredll.dll", EntryPoint:="GetCursorPos", SetLastError:=True)> _
-Public Shared Function GetCursorPos(<System.Runtime.InteropServices.Out()> ByVal lpPoint As Point) As Integer
+Public Shared Function GetCursorPos(<System.Runtime.InteropServices.Out()> ByRef lpPoint As Point) As Integer
 
     End Function
 
     ' Return current caret position
     <System.Runtime.InteropServices.DllImport("Caret.dll", EntryPoint:="GetCaretPos", SetLastError:=True)> _
-Public Shared Function GetCaretPos(<System.Runtime.InteropServices.Out()> ByVal lpPoint As Point) As Integer
+Public Shared Function GetCaretPos(<System.Runtime.InteropServices.Out()> ByRef lpPoint As Point) As Integer
 
     End Function
 
     ' Return handle of the window with the keyboard focus
     <System.Runtime.InteropServices.DllImport("Caret.dll", EntryPoint:="GetFocus", SetLastError:=True)> _
-Public Shared Function GetFocus() As Long
+Public Shared Function GetFocus() As IntPtr
 
     End Function
 
@@ -108,13 +108,13 @@ Public Shared Function GetCapture() As IntPtr
 
     ' Return last error code
     <System.Runtime.InteropServices.DllImport("coredll.dll", EntryPoint:="GetLastError")> _
-Public Shared Function GetLastError() As Long
+Public Shared Function GetLastError() As Integer
 
     End Function
 
     ' Send simulated keystrokes to a specified window
     <System.Runtime.InteropServices.DllImport("coredll.dll", EntryPoint:="PostKeybdMessage", SetLastError:=True)> _
-Public Shared Function PostKeybdMessage(ByVal hwnd As IntPtr, ByVal VKey As Integer, ByVal KeyStateFlags As Integer, ByVal cCharacters As Integer, ByRef pShiftStateBuffer As Integer, ByRef pCharacterBuffer() As Integer) As Integer
+Public Shared Function PostKeybdMessage(ByVal hwnd As IntPtr, ByVal VKey As Integer, ByVal KeyStateFlags As Integer, ByVal cCharacters As Integer, ByRef pShiftStateBuffer As Integer, ByVal pCharacterBuffer() As Integer) As Integer
 
     End Function
 
@@ -130,21 +130,23 @@ Public Shared Function PostKeybdMessage(ByVal hwnd As IntPtr, ByVal VKey As Inte
     Public Sub SetClipboardText(ByVal text As String)
         ' A zero owner handle opens the clipboard without tying it to any window of this program.
         If OpenClipboard(System.IntPtr.Zero) Then
-            Dim hMem As IntPtr = MarshalEx.AllocHLocal((text.Length + 1) * _
-                            System.Runtime.InteropServices.Marshal.SystemDefaultCharSize)
+            Dim hMem As IntPtr
             ' The block handed to the clipboard is the one built here, holding the text as UTF-16
             ' with a closing null.
             hMem = MarshalEx.StringToHGlobalUni(text)
             ' The clipboard is emptied before SetClipboardData, so the new text replaces whatever
             ' was there and is not added beside it.
             If Not Me.EmptyClipbrd() Then
-                Throw New ComponentModel.Win32Exception( _
-                    System.Runtime.InteropServices.Marshal.GetLastWin32Error, _
+                ' A failure closes the clipboard and frees the block, which the clipboard did not take.
+                Dim err As Integer = System.Runtime.InteropServices.Marshal.GetLastWin32Error
+                Me.CloseClipboard() : System.Runtime.InteropServices.Marshal.FreeHGlobal(hMem)
+                Throw New ComponentModel.Win32Exception(err, _
                     "Unable to empty Clipboard")
             End If
             If Me.SetClipboardData(ClipboardFormats.UnicodeText, hMem).Equals(System.IntPtr.Zero) Then
-                Throw New ComponentModel.Win32Exception( _
-          System.Runtime.InteropServices.Marshal.GetLastWin32Error, _
+                Dim err As Integer = System.Runtime.InteropServices.Marshal.GetLastWin32Error
+                Me.CloseClipboard() : System.Runtime.InteropServices.Marshal.FreeHGlobal(hMem)
+                Throw New ComponentModel.Win32Exception(err, _
           "Unable to set Clipboard data")
             End If
             If Not Me.CloseClipboard Then
@@ -236,9 +238,8 @@ Public Class MarshalEx
     End Function
 
     Public Shared Function StringToHGlobalUni(ByVal s As String) As IntPtr
-        ' In VB, comparing a string with Nothing is also true for "", so an empty string returns
-        ' IntPtr.Zero as well.
-        If s = Nothing Then
+        ' Only Nothing returns IntPtr.Zero; an empty string gets a block holding the closing null.
+        If s Is Nothing Then
             Return IntPtr.Zero
         Else
             ' Size of WCHAR * Strlen(s) + 1

@@ -227,7 +227,8 @@ Public Class frmAddRecordTemplate
     End Sub
 
     Private Sub mnuMoveDown_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles mnuMoveDown.Click
-        If fgList.Row < fgList.Rows.Count - 1 Then
+        ' Row 0 is the header, and -1 means no field is selected.
+        If fgList.Row > 0 And fgList.Row < fgList.Rows.Count - 1 Then
             fgList.Rows.Move(fgList.Row, fgList.Row + 1)
         End If
     End Sub

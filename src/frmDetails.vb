@@ -109,7 +109,7 @@ Public Class frmDetails
 
         With FG
             .Font = New Font("Tahoma", CSng(g_cSettings("FontSize", 9.0!).Value), FontStyle.Regular)
-            If .Rows.Count > 0 Then
+            If .Rows.Count > 1 Then
                 If .Rows.Item(1).UserData = "PASSWORD" Then
                     TB.Buttons.Item(5).Visible = True
                 Else
@@ -485,14 +485,16 @@ Public Class frmDetails
         If e.Col = 0 Then e.Cancel = True
     End Sub
 
-    ' Not joined to the label's Paint: the device's Label raises none, and under Mono this would
-    ' cut the label's text on every paint until it throws.
-    Private Sub lblDescr_Paint(ByVal sender As Object, ByVal e As System.Windows.Forms.PaintEventArgs)
-        While e.Graphics.MeasureString(lblDescr.Text, lblDescr.Font).Width < lblDescr.Font.Size
+    ' A text wider than the label is cut to fit, and then by three more characters; a text that
+    ' fits is left as it is.
+    Private Sub lblDescr_Paint(ByVal sender As Object, ByVal e As System.Windows.Forms.PaintEventArgs) Handles lblDescr.Paint
+        Dim cut As Boolean
+        While e.Graphics.MeasureString(lblDescr.Text, lblDescr.Font).Width > lblDescr.Width
             lblDescr.Text = Mid(lblDescr.Text, 1, lblDescr.Text.Length - 1)
+            cut = True
         End While
 
-        lblDescr.Text = Mid(lblDescr.Text, 1, lblDescr.Text.Length - 3)
+        If cut Then lblDescr.Text = Mid(lblDescr.Text, 1, lblDescr.Text.Length - 3)
 
     End Sub
 

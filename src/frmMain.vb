@@ -621,6 +621,8 @@ Implements IMessageFilter, IModelessDialogCallback
                 Return True
             ElseIf g_cSettings("AutoSave", Nothing).Value Then
                 SaveTree()
+                ' A cancelled file dialog leaves TreeChanged set: nothing was saved, so the close stops.
+                If TreeChanged Then Return False
             ElseIf Not AskAndSaveTree() Then
                 Return False
             End If

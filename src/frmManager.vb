@@ -79,9 +79,8 @@ Partial Public Class frmManager
     End Sub
 
     Private Sub mnuMoveDown_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles mnuMoveDown.Click
-        ' The last row can't move down; with an empty grid, Row is -1 and Count - 1 is -1, so this
-        ' also exits.
-        If fgList.Row >= fgList.Rows.Count - 1 Then Exit Sub
+        ' The last row can't move down, and -1 means no selection.
+        If fgList.Row < 0 Or fgList.Row >= fgList.Rows.Count - 1 Then Exit Sub
         Dim nd0, nd1 As XmlElement
         nd0 = fgList.Rows(fgList.Row).UserData
         nd1 = nd0.NextSibling

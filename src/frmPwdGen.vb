@@ -6,6 +6,7 @@ Public Class frmPwdGen : Implements IMessageFilter
     Public myParent As IModelessDialogCallback
     Dim IP As IP
     Dim FormActivated As Boolean
+    Dim CopyButton As PwdSaver.PictureButton
     Sub New(ByVal parent As IModelessDialogCallback)
         MyBase.New()
         Me.myParent = parent
@@ -113,17 +114,20 @@ Public Class frmPwdGen : Implements IMessageFilter
         NumUpDown.Value = g_cSettings("GenPwdLength", 8).Value
         Me.txtPassword.Text = ""
 
-        Dim b As New PwdSaver.PictureButton
-        With b
-            .BackColor = Color.White
-            .BackgroundImage = GetResImage("copy1")
-            .PressedImage = GetResImage("copydown")
-            ' Places the 16x16 copy button 9 px right of the text box and 5 px below its top.
-            .Location = New Point(txtPassword.Left + txtPassword.Width + 4 + 5, txtPassword.Top + 5)
-            .Size = New Size(16, 16)
-            AddHandler .Click, AddressOf CopyButtonClick
-        End With
-        Me.Controls.Add(b)
+        ' The form is reused, so its copy button is made at the first PreLoad only.
+        If CopyButton Is Nothing Then
+            CopyButton = New PwdSaver.PictureButton
+            With CopyButton
+                .BackColor = Color.White
+                .BackgroundImage = GetResImage("copy1")
+                .PressedImage = GetResImage("copydown")
+                ' Places the 16x16 copy button 9 px right of the text box and 5 px below its top.
+                .Location = New Point(txtPassword.Left + txtPassword.Width + 4 + 5, txtPassword.Top + 5)
+                .Size = New Size(16, 16)
+                AddHandler .Click, AddressOf CopyButtonClick
+            End With
+            Me.Controls.Add(CopyButton)
+        End If
         ' Syncs the Generate button with the loaded choices even when no check change event fires.
         CheckGenerateButton()
     End Sub

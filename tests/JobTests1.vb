@@ -176,6 +176,8 @@ Public Class JobTests1
                        Tap(fMain.FGTree, CellPoint(fMain.FGTree, RowOf("Mail"), 1))
                        Dim d As frmDetails = WaitActive(Of frmDetails)()
                        Assert.Equal(New String() {"User Name=user1", "Password=******"}, Fields(d))
+                       d.Refresh()
+                       Assert.Equal("Details of ""Mail""", d.lblDescr.Text)
                        ToolTap(d.TB, 0)
                        Assert.Equal("Password=secret", Fields(d)(1))
                        ToolTap(d.TB, 0)

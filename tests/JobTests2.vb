@@ -481,6 +481,8 @@ Public Class JobTests2
                        Click(m, "mnuNew")
                        Dim t As frmAddRecordTemplate = WaitActive(Of frmAddRecordTemplate)()
                        TypeInto(t, "txtRecName", "Web")
+                       ' Move Down with no field selected, in the template and in the list, does nothing.
+                       Click(t, "mnuMoveDown")
                        For i As Integer = 1 To 3
                            Click(t, "mnuNew")
                        Next
@@ -491,6 +493,7 @@ Public Class JobTests2
                        Click(t, "mnuMoveUp")
                        CloseForm(t)
                        Assert.Equal(New String() {"Web"}, Column(Grid(WaitActive(Of frmManager)()), 0))
+                       Click(m, "mnuMoveDown")
                        Answer("Yes")
                        CloseForm(m)
                    End Sub)
