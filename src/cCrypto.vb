@@ -454,17 +454,6 @@ Public Class cCrypto
 
     End Sub
 
-    Private Function SetPointerTo(ByVal obj As Object) As IntPtr
-        Dim hnd As GCHandle = GCHandle.Alloc(obj, GCHandleType.Pinned)
-        Dim add As IntPtr = hnd.AddrOfPinnedObject()
-
-        If (hnd.IsAllocated) Then
-            hnd.Free()
-        End If
-        Return add
-
-    End Function
-
     Public Function GetHint(ByVal Data() As Byte, ByRef sOut As String) As Boolean
         Dim lEnc As Long  ' byte size / bytes to encrypt
         Dim hd() As Byte
