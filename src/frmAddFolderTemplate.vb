@@ -331,9 +331,8 @@ Partial Public Class frmAddFolderTemplate
     Public Function PreFilterMessage(ByRef m As Microsoft.WindowsCE.Forms.Message, Optional ByVal Y As Integer = 0, Optional ByVal X As Integer = 0) As Boolean Implements IMessageFilter.PreFilterMessage
         With Me.txtFolderName
             If .Focused Then
-                ' &H201 is WM_LBUTTONDOWN: a tap on the focused box records its selection before
-                ' the tap can change it.
-                If m.Msg = &H201 Then
+                ' A tap on the focused box records its selection before the tap can change it.
+                If m.Msg = WM_LBUTTONDOWN Then
                     If .SelectedText <> "" Then
                         SelStart = .SelectionStart
                         SelLength = .SelectionLength

@@ -314,9 +314,8 @@ Public Class frmAddRecordTemplate
     Public Function PreFilterMessage(ByRef m As Microsoft.WindowsCE.Forms.Message, Optional ByVal Y As Integer = 0, Optional ByVal X As Integer = 0) As Boolean Implements IMessageFilter.PreFilterMessage
         With txtRecName
             If .Focused Then
-                ' &H201 is the left-button-down message. The text box selection is recorded when
-                ' the box is tapped.
-                If m.Msg = &H201 Then
+                ' The text box selection is recorded when the box is tapped.
+                If m.Msg = WM_LBUTTONDOWN Then
                     If .SelectedText <> vbNullString Then
                         SelStart = .SelectionStart
                         SelLength = .SelectionLength

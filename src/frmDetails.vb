@@ -47,10 +47,10 @@ Public Class frmDetails
 
         If Not editTB Is Nothing Then
             ' Captures the selection as it stands when the tap arrives.
-            If editTB.Focused AndAlso m.Msg = &H201 Then 'WM_LBUTTONDOWN = &H201
+            If editTB.Focused AndAlso m.Msg = WM_LBUTTONDOWN Then
                 RememberSelection(editTB)
             End If
-        ElseIf PopupTB.Focused AndAlso m.Msg = &H201 Then
+        ElseIf PopupTB.Focused AndAlso m.Msg = WM_LBUTTONDOWN Then
             RememberSelection(PopupTB)
         End If
         Return True

@@ -170,9 +170,9 @@ Public Class frmEnterRegCode
         End Select
         If CurText Is Nothing Then Return True
         With CurText
-            ' On message 513 the selection is saved to SelStart and SelLength. With nothing
-            ' selected only SelLength is reset to 0, and SelStart keeps its old value.
-            If m.Msg = 513 Then
+            ' On a tap the selection is saved to SelStart and SelLength. With nothing selected
+            ' only SelLength is reset to 0, and SelStart keeps its old value.
+            If m.Msg = WM_LBUTTONDOWN Then
                 If .SelectedText <> "" Then
                     SelStart = .SelectionStart
                     SelLength = .SelectionLength

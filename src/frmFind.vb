@@ -288,14 +288,13 @@ Partial Public Class frmFind
     End Sub
 
     ''' <summary>
-    ''' &amp;H201 is the left-button-down message. While txtFind has focus, its selection is copied
-    ''' to modFuncs before the tap can clear it, and a tap with no selection resets the stored
-    ''' length to 0.
+    ''' On a tap while txtFind has focus, its selection is copied to modFuncs before the tap can
+    ''' clear it, and a tap with no selection resets the stored length to 0.
     ''' </summary>
     Public Function PreFilterMessage(ByRef m As Microsoft.WindowsCE.Forms.Message, Optional ByVal Y As Integer = 0, Optional ByVal X As Integer = 0) As Boolean Implements IMessageFilter.PreFilterMessage
         With txtFind
             If .Focused Then
-                If m.Msg = &H201 Then
+                If m.Msg = WM_LBUTTONDOWN Then
                     If .SelectedText <> "" Then
                         modFuncs.SelStart = .SelectionStart
                         modFuncs.SelLength = .SelectionLength

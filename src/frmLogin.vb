@@ -80,7 +80,7 @@ Partial Public Class frmLogin
     End Sub
 
     Private Sub cmdHint_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles cmdHint.Click
-        MsgBox(RestoreUserHint, 64, "Hint")
+        MsgBox(RestoreUserHint, MsgBoxStyle.Information, "Hint")
         With txtPassword
             ' Selecting the text lets the next typing replace it.
             .Focus()
@@ -218,7 +218,7 @@ Partial Public Class frmLogin
             If .Focused Then
                 ' On a left-button press, records the current selection, or zero length when
                 ' nothing is selected.
-                If m.Msg = &H201 Then
+                If m.Msg = WM_LBUTTONDOWN Then
                     If .SelectedText <> "" Then
                         SelStart = .SelectionStart
                         SelLength = .SelectionLength

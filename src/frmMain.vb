@@ -1469,7 +1469,7 @@ Implements IMessageFilter, IModelessDialogCallback
             If txtEditor.Focused Then
                 ' Each left-button-down resets drag state, so a drag cannot carry over from an
                 ' earlier gesture. While locked, a tap only brings up the login form.
-                If m.Msg = &H201 Then 'WM_LBUTTONDOWN
+                If m.Msg = WM_LBUTTONDOWN Then
                     If PSLocked Then
                         If Not CheckStartTimer(Me) Then Return False
                     Else
@@ -1486,7 +1486,7 @@ Implements IMessageFilter, IModelessDialogCallback
                 End If
             End If
         Else
-            If m.Msg = &H201 Then 'WM_LBUTTONDOWN
+            If m.Msg = WM_LBUTTONDOWN Then
                 If PSLocked Then
                     If Not CheckStartTimer(Me) Then Return False
                 Else

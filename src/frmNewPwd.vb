@@ -355,7 +355,7 @@ Public Class frmNewPwd
         If TB1 Is Nothing Then Return True
         With TB1
 
-            If m.Msg = 513 Then 'WM_LBUTTONDOWN
+            If m.Msg = WM_LBUTTONDOWN Then
                 'selected text clicked
                 If .SelectedText <> "" Then 'ver 1.1.1.7
                     SelStart = .SelectionStart

@@ -187,9 +187,8 @@ Public Class frmSelectNew
 
     Public Function PreFilterMessage(ByRef m As Microsoft.WindowsCE.Forms.Message, Optional ByVal Y As Integer = 0, Optional ByVal X As Integer = 0) As Boolean Implements IMessageFilter.PreFilterMessage
         With txtNew
-            ' &H201 is WM_LBUTTONDOWN. Tapping the focused box records any existing selection;
-            ' SelLength 0 marks none.
-            If .Focused AndAlso m.Msg = &H201 Then
+            ' Tapping the focused box records any existing selection; SelLength 0 marks none.
+            If .Focused AndAlso m.Msg = WM_LBUTTONDOWN Then
                 If .SelectedText <> "" Then
                     SelStart = .SelectionStart : SelLength = .SelectionLength
                 Else
