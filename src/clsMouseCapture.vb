@@ -233,8 +233,7 @@ Public Class MarshalEx
     End Function
     Shared ReadOnly HIWORDMASK As Integer = -65536
     Public Shared Function AllocHLocal(ByVal cb As Integer) As IntPtr
-        Dim hIntPtr As IntPtr = LocalAlloc(LPTR, cb)
-        Return hIntPtr
+        Return LocalAlloc(LPTR, cb)
     End Function
 
     Public Shared Function StringToHGlobalUni(ByVal s As String) As IntPtr

@@ -317,8 +317,7 @@ Public Class frmDetails
         ' For a password, the editor gets the real value from column 0. AfterEdit copies the
         ' edited text back to column 0 and masks column 2 again.
         If Not editTB Is Nothing And e.Row > 0 And e.Col = 2 Then
-            Dim udef As Object = FG.Rows.Item(e.Row).UserData
-            If udef = "PASSWORD" Then
+            If FG.Rows.Item(e.Row).UserData = "PASSWORD" Then
                 FG.Item(e.Row, 2) = FG.Item(e.Row, 0)
             End If
             cmTextPopup.Textbox = editTB

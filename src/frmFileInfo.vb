@@ -120,9 +120,7 @@ Public Class frmFileInfo
     ''' Always returns True, whatever the message.
     ''' </summary>
     Function PreFilterMessage(ByRef m As Microsoft.WindowsCE.Forms.Message, Optional ByVal Y As Integer = 0, Optional ByVal X As Integer = 0) As Boolean Implements IMessageFilter.PreFilterMessage
-        Dim res As Boolean
-        res = True
-        Return res
+        Return True
     End Function
 
     Private Sub frmFileInfo_Resize(ByVal sender As Object, ByVal e As System.EventArgs) Handles MyBase.Resize

@@ -263,14 +263,12 @@ Implements IMessageFilter, IModelessDialogCallback
 
     End Sub
     Private Sub AddTreeItem(ByVal Key As String, ByVal Caption As String, ByVal Img As Image, ByVal Index As Integer, ByVal Level As Integer, Optional ByVal Type As String = "")
-        Dim rng As CellRange
         ' Index -1 appends at the end. Each added row advances the progress bar, never past its
         ' Maximum.
         Dim ind As Integer = IIf(Index > -1, Index, FGTree.Rows.Count)
 
         Dim nod As Node = FGTree.Rows.InsertNode(ind, Level)
         FGTree.Item(ind, 0) = Type
-        rng = FGTree.Rows.Item(0).Node.GetCellRange()
         With nod
             .Data = Caption
             .Row.UserData = Key

@@ -335,12 +335,10 @@ Public Class frmNewPwd
      Optional ByVal Y As Integer = 0, Optional ByVal X As Integer = 0) As Boolean _
      Implements IMessageFilter.PreFilterMessage
 
-        Dim FLAG As Boolean = True
-
         Dim TB1 As TextBox
 
-        ' Select Case True: the first focused box in this order is used.
-        Select Case FLAG
+        ' The first focused box in this order is used.
+        Select Case True
             Case txtCurPwd.Focused
                 TB1 = txtCurPwd
             Case txtPassword1.Focused

@@ -284,16 +284,14 @@ Partial Public Class frmOpenRecent
             If .ShowDialog() = DialogResult.Cancel Then Exit Sub
             OpenedFile = .FileName
         End With
-        Dim frmTemp As frmNewPwd
         If fNewPwd Is Nothing Then
             fNewPwd = New frmNewPwd(Me)
         Else
             fNewPwd.myParent = Me
         End If
-        frmTemp = fNewPwd
-        frmTemp.Mode = "NEW"
+        fNewPwd.Mode = "NEW"
         ShowForm(fNewPwd, Me)
-        frmTemp.PreLoad()
+        fNewPwd.PreLoad()
     End Sub
 
     Private Sub mnuClearRecent_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles mnuClearRecent.Click

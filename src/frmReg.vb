@@ -96,9 +96,7 @@ Partial Public Class frmReg
     End Sub
 
     Public Function PreFilterMessage(ByRef m As Microsoft.WindowsCE.Forms.Message, Optional ByVal Y As Integer = 0, Optional ByVal X As Integer = 0) As Boolean Implements IMessageFilter.PreFilterMessage
-        Dim bRtn As Boolean = True
-
-        Return bRtn
+        Return True
     End Function
 
     Public Sub DialogResultCallback(ByVal result As System.Windows.Forms.DialogResult, ByVal frm As System.Windows.Forms.Form) Implements IModelessDialogCallback.DialogResultCallback

@@ -219,9 +219,7 @@ Partial Public Class frmSelectCrypt
     End Sub
 
     Public Function PreFilterMessage(ByRef m As Microsoft.WindowsCE.Forms.Message, Optional ByVal Y As Integer = 0, Optional ByVal X As Integer = 0) As Boolean Implements IMessageFilter.PreFilterMessage
-        Dim bRtn As Boolean = True
-
-        Return bRtn
+        Return True
     End Function
 
     Private Sub frmSelectCrypt_Resize(ByVal sender As Object, ByVal e As System.EventArgs) Handles MyBase.Resize

@@ -193,10 +193,4 @@ Public Class Node
         Next
         G.ShowCell(mRow.Index, G.Tree.Column)
     End Sub
-
-    ''' <summary>The range of the node row and its subtree, across all columns.</summary>
-    Public Function GetCellRange() As CellRange
-        Dim i As Integer = mRow.Index
-        Return G.GetCellRange(i, 0, G.SubtreeEnd(i) - 1, G.Cols.Count - 1)
-    End Function
 End Class
