@@ -122,8 +122,8 @@ Public Class cCrypto
         Dim ret As Boolean
         ' Attempt to get crypto provider handle.
         ret = True
-        If Not CBool(CryptAcquireContext(hProv, KEY_CONTAINER, provname, provtype, CRYPT_NEWKEYSET)) Then
-            If Not CBool(CryptAcquireContext(hProv, KEY_CONTAINER, provname, provtype, 0)) Then
+        If Not CryptAcquireContext(hProv, KEY_CONTAINER, provname, provtype, CRYPT_NEWKEYSET) Then
+            If Not CryptAcquireContext(hProv, KEY_CONTAINER, provname, provtype, 0) Then
                 ret = False
             End If
         End If
@@ -412,7 +412,7 @@ Public Class cCrypto
         Do
             buflen = 512
             buffer = System.Text.Encoding.ASCII.GetBytes(New String(Microsoft.VisualBasic.Chr(0), CInt(buflen)))
-            ret = CInt(CryptGetProvParam(hProv, CInt(GET_PROV_PARAM.PP_ENUMALGS), buffer, buflen, CInt(flag)))
+            ret = CInt(CryptGetProvParam(hProv, GET_PROV_PARAM.PP_ENUMALGS, buffer, buflen, CInt(flag)))
             If ret Then
                 flag = 0
                 aID = BitConverter.ToInt32(buffer, 0)

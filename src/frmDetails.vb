@@ -89,7 +89,7 @@ Public Class frmDetails
         ExecNo += 1
         On Error Resume Next
         If IP.Enabled Then IP.Enabled = False
-        ShowPwd = IIf(g_cSettings("ShowPwds", 0).Value, True, False)
+        ShowPwd = CBool(g_cSettings("ShowPwds", 0).Value)
         PopupTB.ContextMenu = cmTextPopup
         FG.Visible = False
         FG.Redraw = False

@@ -165,7 +165,7 @@ Partial Public Class frmLogin
             ElseIf PSLocked Then
                 ' Unlocking only compares against the password already in memory; no file is
                 ' decrypted or reloaded.
-                LoginSucceeded = IIf(RestoreUserPwd = UserPwd, True, False)
+                LoginSucceeded = (RestoreUserPwd = UserPwd)
             Else
                 LoginSucceeded = DecryptData(FileName, cnt)
             End If

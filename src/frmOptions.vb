@@ -57,9 +57,9 @@ Public Class frmOptions
 	End Sub
 
 	Public Sub PreLoad()
-		chkClearClip.Checked = CBool(IIf(CBool(g_cSettings("ClearClip", 1).Value), True, False))
-		chkShowPwds.Checked = CBool(IIf(CBool(g_cSettings("ShowPwds", 0).Value), True, False))
-		chkAutoSave.Checked = CBool(IIf(CBool(g_cSettings("AutoSave", 0).Value), True, False))
+		chkClearClip.Checked = CBool(g_cSettings("ClearClip", 1).Value)
+		chkShowPwds.Checked = CBool(g_cSettings("ShowPwds", 0).Value)
+		chkAutoSave.Checked = CBool(g_cSettings("AutoSave", 0).Value)
 		' A stored size other than 8, 9 or 12 matches no case and leaves the combo text unchanged.
 		Select Case g_cSettings("FontSize", CSng(9)).Value
 			Case CSng(8)

@@ -107,10 +107,10 @@ Public Class frmPwdGen : Implements IMessageFilter
     Public Sub PreLoad()
         cmTextPopup.Textbox = txtPassword
         ' Stored as 1/0. By default every group except symbols is checked, and the length is 8.
-        chbCaptlL.Checked = IIf(g_cSettings("SimbolBigChecked", 1).Value, True, False)
-        chbNumbers.Checked = IIf(g_cSettings("SimbolNumberChecked", 1).Value, True, False)
-        chbSmallL.Checked = IIf(g_cSettings("SimbolSmallChecked", 1).Value, True, False)
-        chbSpecSmbls.Checked = IIf(g_cSettings("SimbolSpecChecked", 0).Value, True, False)
+        chbCaptlL.Checked = CBool(g_cSettings("SimbolBigChecked", 1).Value)
+        chbNumbers.Checked = CBool(g_cSettings("SimbolNumberChecked", 1).Value)
+        chbSmallL.Checked = CBool(g_cSettings("SimbolSmallChecked", 1).Value)
+        chbSpecSmbls.Checked = CBool(g_cSettings("SimbolSpecChecked", 0).Value)
         NumUpDown.Value = g_cSettings("GenPwdLength", 8).Value
         Me.txtPassword.Text = ""
 

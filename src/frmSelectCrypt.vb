@@ -106,8 +106,8 @@ Partial Public Class frmSelectCrypt
 
     Public Sub PreLoad()
         If Provs.Count > 0 Then GetProvs()
-        chkShowNew.Checked = IIf(CBool(g_cSettings("ShowCryptoNew", 1).Value), True, False)
-        chkShowSaveAs.Checked = IIf(CBool(g_cSettings("ShowCryptoSaveAs", 1).Value), True, False)
+        chkShowNew.Checked = CBool(g_cSettings("ShowCryptoNew", 1).Value)
+        chkShowSaveAs.Checked = CBool(g_cSettings("ShowCryptoSaveAs", 1).Value)
     End Sub
 
     Private Sub GetProvs()
