@@ -308,7 +308,7 @@ Implements IMessageFilter, IModelessDialogCallback
         Dim NewKey As String = GetTreeItemID()
         Dim Row As Integer = FGTree.Row
         Dim Level As Integer = FGTree.Rows(Row).Node.Level + 1
-        Dim Top As Boolean
+        Dim IsRec As Boolean
         Dim TopElem As XmlElement
 
         ' PASSDOC also resolves here, to ROOT, so the file row takes this branch and AddXmlItem
@@ -316,8 +316,8 @@ Implements IMessageFilter, IModelessDialogCallback
         ' record's parent; otherwise it becomes the first child of the selected folder. The row
         ' parent + 1 or Row + 1 is that first-child place in the grid, matching where AddXmlItem
         ' inserts in the XML.
-        If IsItemKeyOk(TopKey, Top, TopElem) Then 'If item is not root-folder
-            If Top Then 'If the item is record
+        If IsItemKeyOk(TopKey, IsRec, TopElem) Then 'If item is not root-folder
+            If IsRec Then 'If the item is record
                 Level = FGTree.Rows(Row).Node.GetNode(C1.Win.C1FlexGrid.NodeTypeEnum.Parent).Level + 1
                 Row = FGTree.Rows(Row).Node.GetNode(C1.Win.C1FlexGrid.NodeTypeEnum.Parent).Row.Index + 1
                 AddXmlItem(NewKey, TopElem.ParentNode, TypeName, Name, xmlType)
@@ -664,8 +664,8 @@ Implements IMessageFilter, IModelessDialogCallback
         AskAndSaveTree = True
         Select Case MsgBox("Do you want to save changes?", vbYesNoCancel + vbExclamation)
             Case MsgBoxResult.Yes
-                ' While locked, CheckStartTimer shows the login form and nothing is saved.
-                If CheckStartTimer(Me) Then
+                ' While locked, CheckUnlocked shows the login form and nothing is saved.
+                If CheckUnlocked(Me) Then
                     SaveTree()
                 Else
                     AskAndSaveTree = False
@@ -944,13 +944,13 @@ Implements IMessageFilter, IModelessDialogCallback
 
     Private Sub DelProcess(ByVal R As Integer, ByVal toBin As Boolean)
         Dim key As String = FGTree.Rows(R).UserData
-        Dim xNode, xGarbage As XmlElement
+        Dim xNode, xItem As XmlElement
         If toBin Then
-            If IsItemKeyOk(key, , xGarbage) Then
+            If IsItemKeyOk(key, , xItem) Then
                 ' The element becomes the bin's first child, matching the row's new place as the
                 ' bin's first child. This is why R + 1, after expanding the bin, selects the moved
                 ' item.
-                xNode = xGarbage.ParentNode.RemoveChild(xGarbage)
+                xNode = xItem.ParentNode.RemoveChild(xItem)
                 xmlDoc.GetElementsByTagName("ROOT")(0).LastChild.PrependChild(xNode)
                 FGTree.Rows(R).Node.Move(NodeMoveEnum.ChildOf, FGTree.Rows(0).Node.GetNode(C1.Win.C1FlexGrid.NodeTypeEnum.LastChild))
                 R = FGTree.Rows(0).Node.GetNode(C1.Win.C1FlexGrid.NodeTypeEnum.LastChild).Row.Index
@@ -958,15 +958,15 @@ Implements IMessageFilter, IModelessDialogCallback
                 FGTree.Rows.Item(R + 1).Node.Select()
             End If
         Else
-            If IsItemKeyOk(key, , xGarbage) Then
-                xGarbage.ParentNode.RemoveChild(xGarbage)
+            If IsItemKeyOk(key, , xItem) Then
+                xItem.ParentNode.RemoveChild(xItem)
                 FGTree.Rows(R).Node.RemoveNode()
             End If
         End If
         modFuncs.TreeChanged = True
         CheckGarbageImage()
     End Sub
-    Private Sub DelProcess1(ByVal R As Integer)
+    Private Sub DelChildRows(ByVal R As Integer)
         If FGTree.Rows(R).Node.Children = 0 Then Exit Sub
         Dim x As Integer
         For x = R + 1 To FGTree.Rows.Count - 1
@@ -1013,7 +1013,7 @@ Implements IMessageFilter, IModelessDialogCallback
         If MsgBox("Are you sure you want to delete these items?", vbYesNo + vbExclamation) = vbNo Then Exit Sub
 
         FGTree.Redraw = False
-        DelProcess1(FGTree.Rows(0).Node.GetNode(C1.Win.C1FlexGrid.NodeTypeEnum.LastChild).Row.Index)
+        DelChildRows(FGTree.Rows(0).Node.GetNode(C1.Win.C1FlexGrid.NodeTypeEnum.LastChild).Row.Index)
         ' Tree rows are removed first; RemoveAll then drops every bin element at once.
         xmlDoc.GetElementsByTagName("ROOT")(0).LastChild.RemoveAll()
         CheckGarbageImage()
@@ -1469,9 +1469,9 @@ Implements IMessageFilter, IModelessDialogCallback
                 ' earlier gesture. While locked, a tap only brings up the login form.
                 If m.Msg = WM_LBUTTONDOWN Then
                     If PSLocked Then
-                        If Not CheckStartTimer(Me) Then Return False
+                        If Not CheckUnlocked(Me) Then Return False
                     Else
-                        CheckStartTimer(Me)
+                        CheckUnlocked(Me)
                         g_DragInfo.bDragging = False
                         g_DragInfo.bCheckDrag = False
                         If txtEditor.SelectedText <> "" Then
@@ -1486,9 +1486,9 @@ Implements IMessageFilter, IModelessDialogCallback
         Else
             If m.Msg = WM_LBUTTONDOWN Then
                 If PSLocked Then
-                    If Not CheckStartTimer(Me) Then Return False
+                    If Not CheckUnlocked(Me) Then Return False
                 Else
-                    CheckStartTimer(Me)
+                    CheckUnlocked(Me)
                     g_DragInfo.bDragging = False
                     g_DragInfo.bCheckDrag = False
                     ' Records the tapped row for FGTree_Click and FGTree_MouseDown.
@@ -1653,7 +1653,7 @@ Implements IMessageFilter, IModelessDialogCallback
     ''' While locked, shows the login form and returns False, and the caller must not go on.
     ''' Unlocking happens later, when the login form reports to DialogResultCallback.
     ''' </summary>
-    Private Function CheckStartTimer(ByVal frm As Form) As Boolean
+    Private Function CheckUnlocked(ByVal frm As Form) As Boolean
         If PSLocked = True Then
             If fLogin Is Nothing Then
                 fLogin = New frmLogin(Me)
