@@ -328,7 +328,7 @@ Public Class cCrypto
     End Function
 
     Public Sub GetAvailableProviders()
-        Dim hProv2 As IntPtr
+        Dim hProv As IntPtr
         Dim ret As Integer
         Dim index As Integer = 0
         Dim pszProvName As String
@@ -345,22 +345,22 @@ Public Class cCrypto
                 ret = CInt(CryptEnumProviders(index, 0, 0, dwProvType, pszProvName, cbProvName))
 
                 ' get provider
-                hProv2 = GetProvider(pszProvName, dwProvType)
+                hProv = GetProvider(pszProvName, dwProvType)
 
                 ' enumerate provider parameters
-                If Not hProv2.Equals(IntPtr.Zero) Then
+                If Not hProv.Equals(IntPtr.Zero) Then
                     ' get algorithms for provider
                     Prov = New cProvdr
                     With Prov
                         .ProvName = Replace(pszProvName, Microsoft.VisualBasic.Chr(0), "")
                         .ProvType = dwProvType
-                        GetAlgs(hProv2, .mAlgs)
+                        GetAlgs(hProv, .mAlgs)
                     End With
 
                     Provs.Add(Prov)
 
                     ' release temp. provider
-                    CryptReleaseContext(hProv2, 0)
+                    CryptReleaseContext(hProv, 0)
                 End If
                 index = index + 1
             Else

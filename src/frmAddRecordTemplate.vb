@@ -83,7 +83,7 @@ Public Class frmAddRecordTemplate
     End Sub
 
     Private Sub PrepareFields()
-        Dim cFields As XmlElement
+        Dim cField As XmlElement
 
         With fgList
             .Redraw = False
@@ -102,12 +102,12 @@ Public Class frmAddRecordTemplate
             fgList.Item(0, 1) = "Field Type"
         End With
         If Mode = "EDITRECORD" Or Mode = "EDIT" Then
-            For Each cFields In CurrFields.GetElementsByTagName("FIELD")
+            For Each cField In CurrFields.GetElementsByTagName("FIELD")
                 ' Template fields have no VALUE element, so their row gets an empty value.
-                If cFields.GetElementsByTagName("VALUE").Count = 0 Then
-                    AddListItem("", cFields("NAME").InnerText, cFields("TYPE").InnerText)
+                If cField.GetElementsByTagName("VALUE").Count = 0 Then
+                    AddListItem("", cField("NAME").InnerText, cField("TYPE").InnerText)
                 Else
-                    AddListItem(cFields("VALUE").InnerText, cFields("NAME").InnerText, cFields("TYPE").InnerText)
+                    AddListItem(cField("VALUE").InnerText, cField("NAME").InnerText, cField("TYPE").InnerText)
                 End If
             Next
         End If
@@ -163,7 +163,6 @@ Public Class frmAddRecordTemplate
     End Sub
 
     Private Sub StoreData()
-        Dim CurrRow As XmlNode
         Dim CurrField As XmlNode
         Dim i As Integer
 
@@ -183,11 +182,11 @@ Public Class frmAddRecordTemplate
             If Mode = "EDITRECORD" Then
                 ' Here the nodes are created by xmlDoc, and AppendChild needs the same owner
                 ' document. In EDITRECORD, CurrFields must therefore belong to xmlDoc.
-                CurrRow = CurrFields.AppendChild(xmlDoc.CreateElement("FIELD"))
-                CurrRow.AppendChild(xmlDoc.CreateElement("ID")).InnerText = i
-                CurrRow.AppendChild(xmlDoc.CreateElement("NAME")).InnerText = fgList.Item(i, 0)
-                CurrRow.AppendChild(xmlDoc.CreateElement("TYPE")).InnerText = fgList.Item(i, 1)
-                CurrRow.AppendChild(xmlDoc.CreateElement("VALUE")).InnerText = fgList.Rows(i).UserData
+                CurrField = CurrFields.AppendChild(xmlDoc.CreateElement("FIELD"))
+                CurrField.AppendChild(xmlDoc.CreateElement("ID")).InnerText = i
+                CurrField.AppendChild(xmlDoc.CreateElement("NAME")).InnerText = fgList.Item(i, 0)
+                CurrField.AppendChild(xmlDoc.CreateElement("TYPE")).InnerText = fgList.Item(i, 1)
+                CurrField.AppendChild(xmlDoc.CreateElement("VALUE")).InnerText = fgList.Rows(i).UserData
             Else
                 CurrField = CurrFields.AppendChild(XmlRT.CreateElement("FIELD"))
                 CurrField.AppendChild(XmlRT.CreateElement("ID")).InnerText = i

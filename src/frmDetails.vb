@@ -521,19 +521,19 @@ Public Class frmDetails
 
     Private Sub FG_OwnerDrawCell(ByVal sender As Object, ByVal e As C1.Win.C1FlexGrid.OwnerDrawCellEventArgs) Handles FG.OwnerDrawCell
         If Initializing Then Exit Sub
-        Dim mWidth As Integer, [oF] As Font
-        Dim doneMe As Boolean
+        Dim mWidth As Integer, CellFont As Font
+        Dim Cut As Boolean
         Dim cW As Integer
 
         If e.Row = 0 And e.Col = 1 Then
-            [oF] = FG.GetCellStyle(0, 1).Font
+            CellFont = FG.GetCellStyle(0, 1).Font
             cW = lblDescr.Width
         Else
-            [oF] = FG.Font
+            CellFont = FG.Font
             cW = FG.GetCellRect(e.Row, e.Col, False).Width - 4
         End If
 
-        mWidth = e.Graphics.MeasureString(e.Text, [oF]).Width
+        mWidth = e.Graphics.MeasureString(e.Text, CellFont).Width
         ' A cell with no usable width is drawn as it is.
         If cW < 1 Then Exit Sub
 
@@ -541,20 +541,20 @@ Public Class frmDetails
         ' margin.
         While (mWidth >= cW)
             e.Text = Mid(e.Text, 1, e.Text.Length - 1)
-            mWidth = e.Graphics.MeasureString(e.Text, [oF]).Width
-            doneMe = True
+            mWidth = e.Graphics.MeasureString(e.Text, CellFont).Width
+            Cut = True
         End While
         If Not WasFirstTime And e.Row = 0 And e.Col = 1 And e.Text <> "" Then
             ' The literal ends in a doubled quote, so the header text gets ..." after four
             ' characters are removed.
-            If doneMe And e.Text.Length > 4 Then e.Text = Mid(e.Text, 1, e.Text.Length - 4) & "..."""
+            If Cut And e.Text.Length > 4 Then e.Text = Mid(e.Text, 1, e.Text.Length - 4) & "..."""
             lblDescr.Text = e.Text
             ' The label takes the trimmed header only once per load.
             WasFirstTime = True
         End If
 
         ' Replaces the last three kept characters, so "abcdef" that just fits becomes "abc...".
-        If doneMe And e.Row > 0 And e.Text.Length > 3 Then e.Text = Mid(e.Text, 1, e.Text.Length - 3) & "..."
+        If Cut And e.Row > 0 And e.Text.Length > 3 Then e.Text = Mid(e.Text, 1, e.Text.Length - 3) & "..."
     End Sub
 
     Private Sub FG_AfterResizeColumn(ByVal sender As Object, ByVal e As C1.Win.C1FlexGrid.RowColEventArgs) Handles FG.AfterResizeColumn

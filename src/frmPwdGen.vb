@@ -139,7 +139,7 @@ Public Class frmPwdGen : Implements IMessageFilter
 
     End Sub
 
-    Private Sub Form1_Closing(ByVal sender As Object, ByVal e As System.ComponentModel.CancelEventArgs) Handles MyBase.Closing
+    Private Sub frmPwdGen_Closing(ByVal sender As Object, ByVal e As System.ComponentModel.CancelEventArgs) Handles MyBase.Closing
         ' If the form is not active, Cancel is reported and the close proceeds without saving.
         ' Otherwise the close is cancelled, the choices are saved, OK is reported and the form is
         ' only hidden, so the same instance is shown again later.
