@@ -173,15 +173,12 @@ Partial Public Class frmOpenRecent
     End Sub
 
     Protected Overrides Sub OnLoad(ByVal e As System.EventArgs)
-        'Adding code to show recent files
         GetRecentFiles()
         ' A file given at startup goes through the Browse path, which skips the dialog when
         ' CommandLine is set; it runs once this form is shown, so that the login can hide it.
         If CommandLine <> "" Then BeginInvoke(New EventHandler(AddressOf cmdBrowse_Click), Me, New System.EventArgs)
-        'End adding code
     End Sub
 
-    'Adding code to get recent files
     Sub GetRecentFiles()
         With Me.fgFiles
             .Cols.DefaultSize = Me.fgFiles.Width
@@ -216,7 +213,6 @@ Partial Public Class frmOpenRecent
         End With
     End Sub
 
-    'Adding code to resize form
     Private Sub frmOpenRecent_Resize(ByVal sender As Object, ByVal e As System.EventArgs) Handles MyBase.Resize
         With Me.lblDescr
             ' The left margin is mirrored on the right; with a 240-pixel screen and Left 8, the
