@@ -1,6 +1,4 @@
 Imports C1.Win.C1FlexGrid
-Imports Xceed.Compression
-Imports Xceed.Compression.Formats
 Imports Microsoft.WindowsCE.Forms
 Imports System.Runtime.InteropServices
 Imports System.Xml

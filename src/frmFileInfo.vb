@@ -1,7 +1,5 @@
 Option Explicit On 
 
-Imports Xceed.Compression
-Imports Xceed.Compression.Formats
 Imports Microsoft.WindowsCE.Forms
 Imports System.Runtime.InteropServices
 Imports System.Data.SqlTypes
