@@ -147,7 +147,7 @@ Partial Public Class frmLogin
     ''' Cancel to the parent and is let through.
     ''' </summary>
     Private Sub frmLogin_Closing(ByVal sender As Object, ByVal e As System.ComponentModel.CancelEventArgs) Handles MyBase.Closing
-        Dim cnt As String
+        Dim Data As String
 
         ' The flag is cleared on Deactivate, so a close while inactive counts as a cancel.
         If Not FormActivated Then
@@ -167,15 +167,15 @@ Partial Public Class frmLogin
                 ' decrypted or reloaded.
                 LoginSucceeded = (RestoreUserPwd = UserPwd)
             Else
-                LoginSucceeded = DecryptData(FileName, cnt)
+                LoginSucceeded = DecryptData(FileName, Data)
             End If
 
-            ' cnt is only filled by DecryptData, so the XML is parsed only after a successful
+            ' Data is only filled by DecryptData, so the XML is parsed only after a successful
             ' decrypt in the unlocked case.
             If LoginSucceeded And Not PSLocked Then
                 CommandLine = ""
                 xmlDoc = New System.Xml.XmlDocument()
-                xmlDoc.LoadXml(cnt)
+                xmlDoc.LoadXml(Data)
             Else
                 If Not LoginSucceeded Then
                     If ErrMsg <> "" Then

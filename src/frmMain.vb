@@ -1237,11 +1237,11 @@ Implements IMessageFilter, IModelessDialogCallback
             If .ShowDialog = Windows.Forms.DialogResult.Cancel Then Exit Sub
 
             ' FilterIndex is one-based: 1 is the .pss filter and 2 is text. An encrypted export
-            ' needs a new password first, so the choice is held in DataExported and ExpAll and
+            ' needs a new password first, so the choice is held in ExportPending and ExpAll and
             ' finished in DialogResultCallback.
             If .FilterIndex = 1 Then
 
-                DataExported = True
+                ExportPending = True
                 ExpAll = ExportAll
                 GetExportPwd()
             Else
@@ -1260,7 +1260,7 @@ Implements IMessageFilter, IModelessDialogCallback
     Private Sub ExportProcess(ByVal ToTxt As Boolean, ByVal AllData As Boolean)
 
         ' Cleared at once so a later password dialog cannot repeat the export.
-        DataExported = False
+        ExportPending = False
 
         Dim xData, RecID As String
         Dim xNode As XmlElement
@@ -1573,14 +1573,14 @@ Implements IMessageFilter, IModelessDialogCallback
 
             Case frm Is fNewPwd
                 If fNewPwd.LoginSucceeded Then
-                    ' DataExported is set only by ExportData's encrypted branch, so a Change
+                    ' ExportPending is set only by ExportData's encrypted branch, so a Change
                     ' Password dialog does not trigger an export.
-                    If DataExported Then
+                    If ExportPending Then
                         ExportProcess(False, ExpAll)
                     End If
                 End If
                 ' An export whose password dialog did not succeed is dropped.
-                DataExported = False
+                ExportPending = False
             Case frm Is fSelectCrypt
 
                 SaveTree()

@@ -127,8 +127,8 @@ Public Class frmNewPwd
     End Sub
 
     Private Sub ChangePwd()
-        ' After an export, the export password and hint are replaced instead of the user's own.
-        If DataExported Then
+        ' For an export, the export password and hint are set instead of the user's own.
+        If ExportPending Then
             ExportPwd = txtPassword1.Text
             ExportHint = txtUserHint.Text
         Else
@@ -335,23 +335,23 @@ Public Class frmNewPwd
      Optional ByVal Y As Integer = 0, Optional ByVal X As Integer = 0) As Boolean _
      Implements IMessageFilter.PreFilterMessage
 
-        Dim TB1 As TextBox
+        Dim CurText As TextBox
 
         ' The first focused box in this order is used.
         Select Case True
             Case txtCurPwd.Focused
-                TB1 = txtCurPwd
+                CurText = txtCurPwd
             Case txtPassword1.Focused
-                TB1 = txtPassword1
+                CurText = txtPassword1
             Case txtPassword2.Focused
-                TB1 = txtPassword2
+                CurText = txtPassword2
             Case txtUserHint.Focused
-                TB1 = txtUserHint
+                CurText = txtUserHint
         End Select
 
         ' If no text box has focus, the selection is left untouched.
-        If TB1 Is Nothing Then Return True
-        With TB1
+        If CurText Is Nothing Then Return True
+        With CurText
 
             If m.Msg = WM_LBUTTONDOWN Then
                 'selected text clicked
